@@ -1,0 +1,63 @@
+Friend Module resource
+
+    Public Const ID_APP_ABOUT As Integer = 57664
+
+    Public Const IDR_MENUBAR As Integer = 1
+    Public Const ID_FILE_NEW As Integer = 57600
+    Public Const ID_FILE_OPEN As Integer = 57601
+    Public Const ID_FILE_SAVE As Integer = 57603
+    Public Const ID_FILE_EXPORTTOEDITTF As Integer = 1028
+    Public Const ID_FILE_EXPORTTOIMAGE As Integer = 1029
+    Public Const ID_FILE_PRINTPREVIEW As Integer = 1031
+    Public Const ID_FILE_PRINT As Integer = 57607
+    Public Const ID_FILE_EXIT As Integer = 1132
+    Public Const ID_VIEW_STATUS_BAR As Integer = 59393
+    Public Const ID_VIEW_CONTROLCODES As Integer = 1047
+    Public Const ID_VIEW_HIDDENTEXT As Integer = 1045
+    Public Const ID_VIEW_PREVIEW As Integer = 1051
+    Public Const ID_VIEW_SCANLINES As Integer = 1048
+    Public Const ID_HELP_ABOUT As Integer = 1053
+    Public Const ID_HELP_VIEWHELP As Integer = 1054
+    Public Const IDR_STANDARD As Integer = 8021
+    Public Const IDR_TELETEXTICONS As Integer = 1129
+    Public Const IDR_SUBPAGESICONS As Integer = 1130
+    Public Const IDR_CONTEXTMENUS As Integer = 1123
+    Public Const ID_WINDOW_ARRANGE As Integer = 57649
+    Public Const ID_TT_ALPHABLACK As Integer = 1076
+    Public Const ID_TT_ALPHARED As Integer = 1077
+    Public Const ID_TT_ALPHAGREEN As Integer = 1078
+    Public Const ID_TT_ALPHAYELLOW As Integer = 1079
+    Public Const ID_TT_ALPHABLUE As Integer = 1080
+    Public Const ID_TT_ALPHAMAGENTA As Integer = 1081
+    Public Const ID_TT_ALPHACYAN As Integer = 1082
+    Public Const ID_TT_ALPHAWHITE As Integer = 1083
+    Public Const ID_TT_MOSAICSBLACK As Integer = 1084
+    Public Const ID_TT_MOSAICSRED As Integer = 1085
+    Public Const ID_TT_MOSAICSGREEN As Integer = 1086
+    Public Const ID_TT_MOSAICSYELLOW As Integer = 1087
+    Public Const ID_TT_MOSAICSBLUE As Integer = 1088
+    Public Const ID_TT_MOSAICSMAGENTA As Integer = 1090
+    Public Const ID_TT_MOSAICSCYAN As Integer = 1091
+    Public Const ID_TT_MOSAICSWHITE As Integer = 1092
+    Public Const ID_TT_FLASH As Integer = 1093
+    Public Const ID_TT_STEADY As Integer = 1094
+    Public Const ID_TT_STARTBOX As Integer = 1095
+    Public Const ID_TT_ENDBOX As Integer = 1096
+    Public Const ID_TT_NORMALSIZE As Integer = 1099
+    Public Const ID_TT_DOUBLEHEIGHT As Integer = 1100
+    Public Const ID_TT_CONCEAL As Integer = 1101
+    Public Const ID_TT_CONTIGUOUSMOSAICGRAPHICS As Integer = 1102
+    Public Const ID_TT_SEPARATEDMOSAICGRAPHICS As Integer = 1103
+    Public Const ID_TT_BLACKBACKGROUND As Integer = 1104
+    Public Const ID_TT_NEWBACKGROUND As Integer = 1105
+    Public Const ID_TT_HOLDMOSAICS As Integer = 1106
+    Public Const ID_TT_RELEASEMOSAICS As Integer = 1107
+    Public Const ID_CONTEXTMENUSUBPAGES As Integer = 1124
+    Public Const ID_CONTEXTMENUTELETEXTCODES As Integer = 1122
+    Public Const ID_TT_DOUBLESIZE As Integer = 1145
+    Public Const ID_TT_DOUBLEWIDTH As Integer = 1144
+    Public Const ID_FILE_CONNECT As Integer = 1148
+    Public Const ID_FILE_SEND As Integer = 1149
+    Public Const ID_FILE_DOWNLOAD As Integer = 1150
+
+End Module
