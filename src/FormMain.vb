@@ -271,6 +271,95 @@ Partial Public Class FormMain
         AddHandler Load, AddressOf Form1_Load
     End Sub
 
+    Private Sub Form1_Load(sender As Object, e As EventArgs)
+        pageRenderer = New TeletextRenderer
+        ReDim currentPP.row(24)
+        ClearScreen()
+
+        Dim menu As XtremeCommandBars.CommandBarControls
+        menu = CommandBars.ActiveMenuBar.Controls.Add(0, "&File").CommandBar.Controls
+        menu.Add(ID_FILE_CONNECT, "&Connect...")
+        menu.Add(ID_FILE_DOWNLOAD, "&Download")
+        menu.Add(ID_FILE_SEND, "S&end")
+        menu.Add(ID_FILE_OPEN, "&Open...")
+        menu.Add(ID_FILE_SAVE, "&Save...")
+        menu.Add(ID_FILE_EXPORTTOEDITTF, "Export to edit.&tf")
+        menu.Add(ID_FILE_EXPORTTOIMAGE, "Export to &image...")
+        menu.Add(ID_FILE_PRINTPREVIEW, "Print pre&view")
+        menu.Add(ID_FILE_PRINT, "&Print...")
+        menu.Add(ID_FILE_EXIT, "E&xit")
+        menu = CommandBars.ActiveMenuBar.Controls.Add(0, "&View").CommandBar.Controls
+        menu.Add(ID_VIEW_CONTROLCODES, "&Control codes")
+        menu.Add(ID_VIEW_HIDDENTEXT, "&Hidden text")
+        menu.Add(ID_VIEW_SCANLINES, "&Scanlines")
+        menu = CommandBars.ActiveMenuBar.Controls.Add(0, "&Help").CommandBar.Controls
+        menu.Add(ID_HELP_VIEWHELP, "View &help")
+        menu.Add(ID_HELP_ABOUT, "&About")
+
+        ' The status bar popup holds every teletext code.
+        menu = CommandBars.DesignerControls.Add(ID_CONTEXTMENUTELETEXTCODES, "Teletext codes").CommandBar.Controls
+        menu.Add(ID_TT_ALPHABLACK, "Alpha black")
+        menu.Add(ID_TT_ALPHARED, "Alpha red")
+        menu.Add(ID_TT_ALPHAGREEN, "Alpha green")
+        menu.Add(ID_TT_ALPHAYELLOW, "Alpha yellow")
+        menu.Add(ID_TT_ALPHABLUE, "Alpha blue")
+        menu.Add(ID_TT_ALPHAMAGENTA, "Alpha magenta")
+        menu.Add(ID_TT_ALPHACYAN, "Alpha cyan")
+        menu.Add(ID_TT_ALPHAWHITE, "Alpha white")
+        menu.Add(ID_TT_MOSAICSBLACK, "Mosaics black")
+        menu.Add(ID_TT_MOSAICSRED, "Mosaics red")
+        menu.Add(ID_TT_MOSAICSGREEN, "Mosaics green")
+        menu.Add(ID_TT_MOSAICSYELLOW, "Mosaics yellow")
+        menu.Add(ID_TT_MOSAICSBLUE, "Mosaics blue")
+        menu.Add(ID_TT_MOSAICSMAGENTA, "Mosaics magenta")
+        menu.Add(ID_TT_MOSAICSCYAN, "Mosaics cyan")
+        menu.Add(ID_TT_MOSAICSWHITE, "Mosaics white")
+        menu.Add(ID_TT_FLASH, "Flash")
+        menu.Add(ID_TT_STEADY, "Steady")
+        menu.Add(ID_TT_STARTBOX, "Start box")
+        menu.Add(ID_TT_ENDBOX, "End box")
+        menu.Add(ID_TT_NORMALSIZE, "Normal size")
+        menu.Add(ID_TT_DOUBLEHEIGHT, "Double height")
+        menu.Add(ID_TT_DOUBLEWIDTH, "Double width")
+        menu.Add(ID_TT_DOUBLESIZE, "Double size")
+        menu.Add(ID_TT_CONCEAL, "Conceal")
+        menu.Add(ID_TT_CONTIGUOUSMOSAICGRAPHICS, "Contiguous mosaic graphics")
+        menu.Add(ID_TT_SEPARATEDMOSAICGRAPHICS, "Separated mosaic graphics")
+        menu.Add(ID_TT_BLACKBACKGROUND, "Black background")
+        menu.Add(ID_TT_NEWBACKGROUND, "New background")
+        menu.Add(ID_TT_HOLDMOSAICS, "Hold mosaics")
+        menu.Add(ID_TT_RELEASEMOSAICS, "Release mosaics")
+
+        ' Panes 99, 0, 1 and 2 are filled by UpdateStatusBar.
+        statusBar = CommandBars.StatusBar
+        statusBar.AddPane(99)
+        statusBar.AddPane(0)
+        statusBar.AddPane(1)
+        statusBar.AddPane(2)
+        AddHandler statusBar.MouseDownEvent, AddressOf StatusBar_MouseDownEvent
+        UpdateStatusBar()
+
+        ' The window comes back where Form1_Closing left it.
+        If Not GetSetting(APP_NAME, "Settings", "windowPositionWidth", "") = "" Then
+            StartPosition = FormStartPosition.Manual
+            DesktopBounds = New Rectangle(GetSetting(APP_NAME, "Settings", "windowPositionLeft", "0"), GetSetting(APP_NAME, "Settings", "windowPositionTop", "0"), GetSetting(APP_NAME, "Settings", "windowPositionWidth", "0"), GetSetting(APP_NAME, "Settings", "windowPositionHeight", "0"))
+        End If
+        If GetSetting(APP_NAME, "Settings", "isMaximized", "false") Then WindowState = FormWindowState.Maximized
+
+        ' The scanline overlay lies over the page.
+        DrawScanlinesOnPicturebox()
+        PictureBox3.Parent = PictureBox1
+        PictureBox3.Location = New Point(0, 0)
+        PictureBox3.BackColor = Color.Transparent
+        PictureBox3.Visible = showScanlines
+
+        Dim blinker As New Thread(AddressOf ThreadBlink)
+        blinker.IsBackground = True
+        blinker.Start()
+        ActiveControl = FocusBox
+        formLoaded = True
+    End Sub
+
     Private Sub ThreadBlink()
         ' The loop has no exit, so it ends only with the process, for example through the End in
         ' Form1_Closing.
@@ -744,12 +833,15 @@ Partial Public Class FormMain
             Dim td As New TaskDialog()
             td.Icon = TaskDialogStandardIcon.Error
             td.Caption = "Load Error"
-            td.Text = "Error saving file " & fileName & vbCrLf & ex.Message
+            td.Text = "Error loading file " & fileName & vbCrLf & ex.Message
             td.OwnerWindowHandle = Handle
             td.Show()
             td.Dispose()
+            Return
         End Try
         ShiftDown(temporaryPageProperties.row)
+        currentPP = temporaryPageProperties
+        UpdateTeletext()
     End Sub
 
     Private Sub ExitToolStripMenuItem1_Click(sender As Object, e As EventArgs)
@@ -910,10 +1002,17 @@ Partial Public Class FormMain
                 td.Dispose()
             Case 57607
                 PrintDialog1.Document = PrintDocument1
-                PrintDialog1.ShowDialog()
+                If PrintDialog1.ShowDialog() = DialogResult.OK Then PrintDocument1.Print()
             Case 1031
                 PrintPreviewDialog1.Document = PrintDocument1
                 PrintPreviewDialog1.ShowDialog()
+            Case 57601
+                Dim openFile As New CommonOpenFileDialog("Open")
+                openFile.Filters.Add(New CommonFileDialogFilter("TTI Files (*)", "*.tti"))
+                If openFile.ShowDialog() = CommonFileDialogResult.Ok Then
+                    LoadData(openFile.FileName)
+                End If
+                openFile.Dispose()
             Case 57603
                 Dim saveFile As New CommonSaveFileDialog("Save")
                 saveFile.Filters.Add(New CommonFileDialogFilter("TTI Files (*)", "*.tti"))
@@ -1011,6 +1110,7 @@ Partial Public Class FormMain
     End Sub
 
     Private Sub SendESCcode(ByVal code As Integer)
+        If connectionState = 2 Then client.SendAsync(Chr(27) & Chr(64 + code))
     End Sub
 
     ''' <summary>
@@ -1247,9 +1347,10 @@ Partial Public Class FormMain
         If Not Microsoft.VisualBasic.Left(frameAsString, 2) = "|A" Then Return False
         Dim checksumPos As Integer = frameAsString.IndexOf("|Z")
         If checksumPos = -1 Then Return False
-        ' The three characters after "|Z" are read as a decimal number, and a non-numeric value
-        ' throws.
-        Dim i As Integer = frameAsString.Substring(checksumPos + 2, 3)
+        ' The three characters after "|Z" are read as a decimal number; a frame whose checksum
+        ' digits are not a number fails.
+        Dim i As Integer
+        If Not Integer.TryParse(frameAsString.Substring(checksumPos + 2, 3), i) Then Return False
         ' Mid is 1-based, so positions 3 to checksumPos cover exactly the characters between "|A"
         ' and "|Z". Example: "|AXY|Z..." has checksumPos 4, so X and Y are XORed.
         For loop1 = 3 To checksumPos
