@@ -71,6 +71,9 @@ Public Class TeletextRenderer
         End If
         Dim format As New StringFormat(StringFormatFlags.NoWrap) With {.Alignment = StringAlignment.Center, .LineAlignment = StringAlignment.Center}
         Dim codeFont As New Font(FontFamily.GenericSansSerif, Math.Max(h \ 2, 1), GraphicsUnit.Pixel)
+        Dim cell As New Bitmap(w, h)
+        Dim cellGraphics As Graphics = Graphics.FromImage(cell)
+        cellGraphics.TextRenderingHint = TextRenderingHint.AntiAliasGridFit
         Dim cellBrushes() As SolidBrush = colours.Select(Function(c) New SolidBrush(c)).ToArray()
         Dim loop1 As Integer
         Dim loop2 As Integer
@@ -161,11 +164,14 @@ Public Class TeletextRenderer
                     ElseIf visible And showCode > 32 Then
                         Dim c As String = ChrW(showCode)
                         If NATIONAL_POSITIONS.Contains(c) And charSet >= 0 And charSet <= 6 Then c = nationalOptions(charSet)(NATIONAL_POSITIONS.IndexOf(c))
-                        Dim state As Drawing2D.GraphicsState = g.Save()
-                        g.TranslateTransform(x, y)
-                        g.ScaleTransform(cw / w, ch / h)
-                        g.DrawString(c, font, cellBrushes(fg), New RectangleF(0, 0, w, h), format)
-                        g.Restore(state)
+                        If cw = w And ch = h Then
+                            g.DrawString(c, font, cellBrushes(fg), New RectangleF(x, y, w, h), format)
+                        Else
+                            ' A double size character is drawn in one cell, then stretched.
+                            cellGraphics.Clear(Color.Transparent)
+                            cellGraphics.DrawString(c, font, cellBrushes(fg), New RectangleF(0, 0, w, h), format)
+                            g.DrawImage(cell, x, y, cw, ch)
+                        End If
                     End If
                     If showControlCodes And code < 32 Then
                         g.DrawString(Hex(code).PadLeft(2, "0"), codeFont, Brushes.Gray, New RectangleF(x, y, w, h), format)
@@ -193,6 +199,8 @@ Public Class TeletextRenderer
             coveredRow = doubleRow
         Next loop2
         g.Dispose()
+        cellGraphics.Dispose()
+        cell.Dispose()
         codeFont.Dispose()
         For Each brush As SolidBrush In cellBrushes
             brush.Dispose()
