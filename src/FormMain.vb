@@ -875,7 +875,6 @@ Partial Public Class FormMain
         Dim bm As Bitmap = rx.GenerateBitmap(currentPP, 16, charSet, False, 0, True, False, 1, False, Nothing, True)
         e.Graphics.DrawImage(bm, Convert.ToSingle(e.PageBounds.Width - bm.Width) / 2, Convert.ToSingle(e.PageBounds.Height - bm.Height) / 2, bm.Width, bm.Height)
         e.Graphics.DrawString(APP_NAME, New Font("Arial", 16), Brushes.Black, 95, 70)
-        e.Graphics.Dispose()
         bm.Dispose()
     End Sub
 

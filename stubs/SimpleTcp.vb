@@ -21,7 +21,8 @@ Namespace SimpleTcp
         ''' Resolves the server name at once, and throws when it can't be found.
         ''' </summary>
         Public Sub New(ByVal server As String, ByVal port As Integer)
-            serverAddress = Dns.GetHostAddresses(server)(0)
+            ' An IPv4 address comes first, so "localhost" reaches a host on 127.0.0.1.
+            serverAddress = Dns.GetHostAddresses(server).OrderBy(Function(a) a.AddressFamily <> AddressFamily.InterNetwork).First()
             serverPort = port
         End Sub
 
