@@ -5,21 +5,38 @@ Imports System.ComponentModel
 
 Namespace AxXtremeCommandBars
 
-    Public Class AxCommandBars
+    ''' <summary>
+    ''' What the designer sets on an ActiveX control; the stand-ins read no OcxState and stay hidden.
+    ''' </summary>
+    Public Class AxStandIn
         Inherits Control
         Implements ISupportInitialize
+
+        Public OcxState As AxHost.State
+
+        Public Sub New()
+            Visible = False
+        End Sub
+
+        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ISupportInitialize.EndInit
+        End Sub
+    End Class
+
+    Public Class AxCommandBars
+        Inherits AxStandIn
 
         Public Event Execute(ByVal sender As Object, ByVal e As _DCommandBarsEvents_ExecuteEvent)
         Public Event UpdateEvent(ByVal sender As Object, ByVal e As _DCommandBarsEvents_UpdateEvent)
         Public Event ResizeEvent As EventHandler
 
-        Public OcxState As AxHost.State
         Public ReadOnly ActiveMenuBar As XtremeCommandBars.CommandBar
         Public ReadOnly StatusBar As New XtremeCommandBars.StatusBar
         Public ReadOnly DesignerControls As XtremeCommandBars.CommandBarControls
 
         Public Sub New()
-            Visible = False
             ActiveMenuBar = New XtremeCommandBars.CommandBar(Me, New MenuStrip)
             DesignerControls = New XtremeCommandBars.CommandBar(Me, New ContextMenuStrip).Controls
         End Sub
@@ -67,29 +84,10 @@ Namespace AxXtremeCommandBars
                 RaiseEvent UpdateEvent(Me, New _DCommandBarsEvents_UpdateEvent(control))
             Next
         End Sub
-
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
     End Class
 
     Public Class AxImageManager
-        Inherits Control
-        Implements ISupportInitialize
-
-        Public OcxState As AxHost.State
-
-        Public Sub New()
-            Visible = False
-        End Sub
-
-        Public Sub BeginInit() Implements ISupportInitialize.BeginInit
-        End Sub
-
-        Public Sub EndInit() Implements ISupportInitialize.EndInit
-        End Sub
+        Inherits AxStandIn
     End Class
 
     Public Class _DCommandBarsEvents_ExecuteEvent
