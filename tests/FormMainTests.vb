@@ -191,6 +191,10 @@ Public Class FormMainTests
         Assert.Equal("Download finished", CloseMessageBox())
         WaitFor(Function() New FileInfo(saved).Length = 1024)
         Assert.Equal(IO.File.ReadAllBytes(served), IO.File.ReadAllBytes(saved))
+        ' A connection that closes leaves FormMain disconnected for the tests after this one.
+        Using server As New TestServer
+            server.ConnectForm()
+        End Using
     End Sub
 
     <Fact>
