@@ -111,7 +111,7 @@ End Namespace
 Namespace XtremeCommandBars
 
     Public Enum XTPBarPosition
-        xtpBarPopup = 4
+        xtpBarPopup
     End Enum
 
     Public Class CommandBar
@@ -153,9 +153,13 @@ Namespace XtremeCommandBars
         ''' Finds the control with this id here or in the menus below.
         ''' </summary>
         Public Function Find(Optional ByVal type As Integer = 0, Optional ByVal id As Integer = 0) As CommandBarControl
+            Dim found As CommandBarControl
             For Each control As CommandBarControl In list
                 If control.Id = id Then Return control
-                If control.childBar IsNot Nothing AndAlso control.childBar.Controls.Find(type, id) IsNot Nothing Then Return control.childBar.Controls.Find(type, id)
+                If control.childBar IsNot Nothing Then
+                    found = control.childBar.Controls.Find(type, id)
+                    If found IsNot Nothing Then Return found
+                End If
             Next
             Return Nothing
         End Function
