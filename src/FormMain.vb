@@ -98,17 +98,22 @@ Partial Public Class FormMain
             cursorXoffset = pageRenderer.cursorXoffset
             cursorYoffset = pageRenderer.cursorYoffset
             charProps = bm.Tag
+            ' The bitmap shown before is released once the new one is in place.
+            Dim oldImage As Image = PictureBox1.Image
             PictureBox1.Image = bm
+            If Not IsNothing(oldImage) Then oldImage.Dispose()
         End If
     End Sub
 
     Private Sub Connect()
-        If connectionState = 1 Or connectionState = 2 Then
-            ' The previous client's handlers are detached before it is replaced, so its events no
-            ' longer reach this form.
+        If Not IsNothing(client) Then
+            ' The previous client's handlers are detached before it is disposed, so its events no
+            ' longer reach this form, and its socket and threads are released.
             RemoveHandler client.Events.Connected, AddressOf Connected
             RemoveHandler client.Events.Disconnected, AddressOf Disconnected
             RemoveHandler client.Events.DataReceived, AddressOf DataReceived
+            client.Dispose()
+            connectionState = 0
         End If
         ClearScreen()
         Try
@@ -534,14 +539,14 @@ Partial Public Class FormMain
         ' them joined by a comma, so parts(0) is the text before ":" and parts(1) the text after
         ' it. Without a ":" there is no parts(1), and the access throws.
         Dim parts As String() = HttpUtility.ParseQueryString(input).Get(0).Split(",")
-        If (parts(1) = "0" Or parts(1) = "8") Then charSet = 0
-        If (parts(1) = "1" Or parts(1) = "9") Then charSet = 1
-        If (parts(1) = "2" Or parts(1) = "10") Then charSet = 2
-        If (parts(1) = "3" Or parts(1) = "11") Then charSet = 3
-        If (parts(1) = "4" Or parts(1) = "12") Then charSet = 4
-        If (parts(1) = "5" Or parts(1) = "13") Then charSet = 5
-        If (parts(1) = "6" Or parts(1) = "14") Then charSet = 3
-        If (parts(1) = "7" Or parts(1) = "15") Then charSet = 3
+        If (parts(0) = "0" Or parts(0) = "8") Then charSet = 0
+        If (parts(0) = "1" Or parts(0) = "9") Then charSet = 1
+        If (parts(0) = "2" Or parts(0) = "10") Then charSet = 2
+        If (parts(0) = "3" Or parts(0) = "11") Then charSet = 3
+        If (parts(0) = "4" Or parts(0) = "12") Then charSet = 4
+        If (parts(0) = "5" Or parts(0) = "13") Then charSet = 5
+        If (parts(0) = "6" Or parts(0) = "14") Then charSet = 3
+        If (parts(0) = "7" Or parts(0) = "15") Then charSet = 3
         DecodeEditTFPageFormat(parts(1))
     End Sub
 
@@ -953,6 +958,10 @@ Partial Public Class FormMain
 
         ' Can specify any optional quantizer and/or ditherer here:
         ImageExtensions.SaveAsAnimatedGif(images, fileToWrite, delay)
+        Dim loop1 As Integer
+        For loop1 = 0 To 5
+            images(loop1).Dispose()
+        Next loop1
     End Sub
 
     Private Sub CommandBars_Execute(sender As Object, e As AxXtremeCommandBars._DCommandBarsEvents_ExecuteEvent) Handles CommandBars.Execute
@@ -1233,82 +1242,82 @@ Partial Public Class FormMain
                 downloading = True
             Else
 
-                Dim objWriter As New System.IO.FileStream(downloadFilename, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
-                For loop1 = 0 To Len(output) - 1
-                    If output.Substring(loop1, 1) = "|" Then
-                        loop1 += 1
-                        Select Case output.Substring(loop1, 1)
-                            Case "A"
-                            Case "T"
-                            Case "D"
-                            Case "}"
-                                ' "|}" and "|E" write bytes 125 and 124, and "|L" writes 13. "|A",
-                                ' "|T", "|D" and "|I" write nothing.
-                                binaryOutput(0) = Convert.ToByte(125)
-                                objWriter.Write(binaryOutput, 0, 1)
-                            Case "E"
-                                binaryOutput(0) = Convert.ToByte(124)
-                                objWriter.Write(binaryOutput, 0, 1)
-                            Case "L"
-                                binaryOutput(0) = Convert.ToByte(13)
-                                objWriter.Write(binaryOutput, 0, 1)
-                            Case "F"
-                                downloading = False
-                                Dim td As New TaskDialog()
-                                td.Icon = TaskDialogStandardIcon.Information
-                                td.Caption = "Info"
-                                td.Text = "Download finished"
-                                td.OwnerWindowHandle = Handle
-                                td.Show()
-                                td.Dispose()
-                                Exit For
-                            Case "I"
-                            Case "G"
-                                loop1 += 1
-                                currentFrame = Asc(output.Substring(loop1, 1))
-                                ' Frame letters run 97 to 122 and wrap (see AddFrame). A frame out
-                                ' of order stops processing this page and counts as an attempt.
-                                If currentFrame <> expectedFrame Then
-                                    client.SendAsync("*_")
-                                    downloadAttempts += 1
+                Using objWriter As New System.IO.FileStream(downloadFilename, System.IO.FileMode.Append, System.IO.FileAccess.Write, System.IO.FileShare.ReadWrite)
+                    For loop1 = 0 To Len(output) - 1
+                        If output.Substring(loop1, 1) = "|" Then
+                            loop1 += 1
+                            Select Case output.Substring(loop1, 1)
+                                Case "A"
+                                Case "T"
+                                Case "D"
+                                Case "}"
+                                    ' "|}" and "|E" write bytes 125 and 124, and "|L" writes 13. "|A",
+                                    ' "|T", "|D" and "|I" write nothing.
+                                    binaryOutput(0) = Convert.ToByte(125)
+                                    objWriter.Write(binaryOutput, 0, 1)
+                                Case "E"
+                                    binaryOutput(0) = Convert.ToByte(124)
+                                    objWriter.Write(binaryOutput, 0, 1)
+                                Case "L"
+                                    binaryOutput(0) = Convert.ToByte(13)
+                                    objWriter.Write(binaryOutput, 0, 1)
+                                Case "F"
+                                    downloading = False
+                                    Dim td As New TaskDialog()
+                                    td.Icon = TaskDialogStandardIcon.Information
+                                    td.Caption = "Info"
+                                    td.Text = "Download finished"
+                                    td.OwnerWindowHandle = Handle
+                                    td.Show()
+                                    td.Dispose()
                                     Exit For
-                                Else
-                                    expectedFrame = AddFrame(currentFrame)
-                                End If
-                            Case "Z"
-                                ' Jumping to the end skips the checksum digits, which
-                                ' IsChecksumFrameCorrect has already verified. Each good frame
-                                ' resets the attempt count.
-                                loop1 = Len(output)
-                                downloadAttempts = 0
-                            Case "0"
-                                downloadByteOffset = 0
-                            Case "1"
-                                ' The offset applies to every following plain character until the
-                                ' next "|0" to "|5". Example: after "|2", "A" (65) is written as
-                                ' 129. Asc plus the offset must stay within 0 to 255, or
-                                ' Convert.ToByte throws.
-                                downloadByteOffset = -64
-                            Case "2"
-                                downloadByteOffset = 64
-                            Case "3"
-                                downloadByteOffset = 96
-                            Case "4"
-                                downloadByteOffset = 128
-                            Case "5"
-                                downloadByteOffset = 160
+                                Case "I"
+                                Case "G"
+                                    loop1 += 1
+                                    currentFrame = Asc(output.Substring(loop1, 1))
+                                    ' Frame letters run 97 to 122 and wrap (see AddFrame). A frame out
+                                    ' of order stops processing this page and counts as an attempt.
+                                    If currentFrame <> expectedFrame Then
+                                        client.SendAsync("*_")
+                                        downloadAttempts += 1
+                                        Exit For
+                                    Else
+                                        expectedFrame = AddFrame(currentFrame)
+                                    End If
+                                Case "Z"
+                                    ' Jumping to the end skips the checksum digits, which
+                                    ' IsChecksumFrameCorrect has already verified. Each good frame
+                                    ' resets the attempt count.
+                                    loop1 = Len(output)
+                                    downloadAttempts = 0
+                                Case "0"
+                                    downloadByteOffset = 0
+                                Case "1"
+                                    ' The offset applies to every following plain character until the
+                                    ' next "|0" to "|5". Example: after "|2", "A" (65) is written as
+                                    ' 129. Asc plus the offset must stay within 0 to 255, or
+                                    ' Convert.ToByte throws.
+                                    downloadByteOffset = -64
+                                Case "2"
+                                    downloadByteOffset = 64
+                                Case "3"
+                                    downloadByteOffset = 96
+                                Case "4"
+                                    downloadByteOffset = 128
+                                Case "5"
+                                    downloadByteOffset = 160
 
-                        End Select
-                    Else
-                        Dim character As String = output.Substring(loop1, 1)
-                        ' A bare "}" stands for a space and also takes the current offset.
-                        If character = "}" Then character = " "
-                        binaryOutput(0) = Convert.ToByte(Asc(character) + downloadByteOffset)
-                        objWriter.Write(binaryOutput, 0, 1)
-                    End If
+                            End Select
+                        Else
+                            Dim character As String = output.Substring(loop1, 1)
+                            ' A bare "}" stands for a space and also takes the current offset.
+                            If character = "}" Then character = " "
+                            binaryOutput(0) = Convert.ToByte(Asc(character) + downloadByteOffset)
+                            objWriter.Write(binaryOutput, 0, 1)
+                        End If
 
-                Next loop1
-                objWriter.Close()
+                    Next loop1
+                End Using
             End If
 
             ' After frame 122 the request sent is "0"; after any other frame it is "_".

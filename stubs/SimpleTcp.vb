@@ -7,6 +7,7 @@ Imports System.Threading
 Namespace SimpleTcp
 
     Public Class SimpleTcpClient
+        Implements IDisposable
         Public Settings As New SimpleTcpClientSettings
         Public Events As New SimpleTcpClientEvents
         Public Keepalive As New SimpleTcpKeepaliveSettings
@@ -75,6 +76,11 @@ Namespace SimpleTcp
             SyncLock Me
                 stream.Write(data, 0, data.Length)
             End SyncLock
+        End Sub
+
+        ' Closing the socket ends the reader thread.
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If tcp IsNot Nothing Then tcp.Close()
         End Sub
     End Class
 

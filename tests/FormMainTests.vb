@@ -131,6 +131,19 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
+    Public Sub EditTFLinkComesBackWithItsCharacterSet()
+        CallPrivate("VideotexCodeInsert", Chr(12) & Chr(27) & "BGreen")
+        Dim saved As String = Row(0)
+        Dim link As String = "http://edit.tf/#3:" & CallPrivate("EncodeEditTFFormat")
+        Dim charSet As Integer = GetField("charSet")
+        CallPrivate("VideotexCodeInsert", CStr(Chr(12)))
+        CallPrivate("ImportEditTF", link)
+        Assert.Equal(3, GetField("charSet"))
+        Assert.Equal(saved, Row(0))
+        SetField("charSet", charSet)
+    End Sub
+
+    <Fact>
     Public Sub PrintPutsThePageOnThePrinter()
         Dim folder As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), "PDF")
         Dim before As Integer = If(Directory.Exists(folder), Directory.GetFiles(folder).Length, 0)
