@@ -225,7 +225,7 @@ Partial Public Class FormMain
         ' Button 2 is the right mouse button.
         If Button = 2 Then
             If CommandBars.StatusBar.HitTest(x, y) IsNot Nothing Then
-                ShowPopupMenu(1122)
+                ShowPopupMenu(ID_CONTEXTMENUTELETEXTCODES)
             End If
         End If
     End Sub
@@ -967,9 +967,9 @@ Partial Public Class FormMain
     Private Sub CommandBars_Execute(sender As Object, e As AxXtremeCommandBars._DCommandBarsEvents_ExecuteEvent) Handles CommandBars.Execute
 
         Select Case e.control.Id
-            Case 1028
+            Case ID_FILE_EXPORTTOEDITTF
                 EncodeEditTF()
-            Case 1148
+            Case ID_FILE_CONNECT
                 If FormConnect.ShowDialog = DialogResult.OK Then
                     FormConnect.Dispose()
                     ' connectPort is combined bitwise with a Boolean, so this connects only when a
@@ -978,7 +978,7 @@ Partial Public Class FormMain
                 Else
                     FormConnect.Dispose()
                 End If
-            Case 1029
+            Case ID_FILE_EXPORTTOIMAGE
                 Dim saveFile As New CommonSaveFileDialog("Export to image")
                 saveFile.Filters.Add(New CommonFileDialogFilter("PNG", "*.png"))
                 saveFile.Filters.Add(New CommonFileDialogFilter("GIF", "*.gif"))
@@ -998,9 +998,9 @@ Partial Public Class FormMain
                     End If
                 End If
                 saveFile.Dispose()
-            Case 1132
+            Case ID_FILE_EXIT
                 Close()
-            Case 1149
+            Case ID_FILE_SEND
                 Dim td As New TaskDialog()
                 td.Icon = TaskDialogStandardIcon.Error
                 td.Caption = "Error"
@@ -1008,104 +1008,104 @@ Partial Public Class FormMain
                 td.OwnerWindowHandle = Handle
                 td.Show()
                 td.Dispose()
-            Case 57607
+            Case ID_FILE_PRINT
                 PrintDialog1.Document = PrintDocument1
                 If PrintDialog1.ShowDialog() = DialogResult.OK Then PrintDocument1.Print()
-            Case 1031
+            Case ID_FILE_PRINTPREVIEW
                 PrintPreviewDialog1.Document = PrintDocument1
                 PrintPreviewDialog1.ShowDialog()
-            Case 57601
+            Case ID_FILE_OPEN
                 Dim openFile As New CommonOpenFileDialog("Open")
                 openFile.Filters.Add(New CommonFileDialogFilter("TTI Files (*)", "*.tti"))
                 If openFile.ShowDialog() = CommonFileDialogResult.Ok Then
                     LoadData(openFile.FileName)
                 End If
                 openFile.Dispose()
-            Case 57603
+            Case ID_FILE_SAVE
                 Dim saveFile As New CommonSaveFileDialog("Save")
                 saveFile.Filters.Add(New CommonFileDialogFilter("TTI Files (*)", "*.tti"))
                 If saveFile.ShowDialog() = CommonFileDialogResult.Ok Then
                     SaveData(saveFile.FileName)
                 End If
                 saveFile.Dispose()
-            Case 1053
+            Case ID_HELP_ABOUT
                 AboutBox1.ShowDialog()
                 AboutBox1.Close()
-            Case 1054
+            Case ID_HELP_VIEWHELP
                 Help.ShowHelp(ParentForm, Path.Combine(Application.StartupPath, "vtx-client.chm"), HelpNavigator.TableOfContents, "")
-            Case 1076
+            Case ID_TT_ALPHABLACK
                 SendESCcode(0)
-            Case 1077
+            Case ID_TT_ALPHARED
                 SendESCcode(1)
-            Case 1078
+            Case ID_TT_ALPHAGREEN
                 SendESCcode(2)
-            Case 1079
+            Case ID_TT_ALPHAYELLOW
                 SendESCcode(3)
-            Case 1080
+            Case ID_TT_ALPHABLUE
                 SendESCcode(4)
-            Case 1081
+            Case ID_TT_ALPHAMAGENTA
                 SendESCcode(5)
-            Case 1082
+            Case ID_TT_ALPHACYAN
                 SendESCcode(6)
-            Case 1083
+            Case ID_TT_ALPHAWHITE
                 SendESCcode(7)
-            Case 1093
+            Case ID_TT_FLASH
                 SendESCcode(8)
-            Case 1094
+            Case ID_TT_STEADY
                 SendESCcode(9)
-            Case 1096
+            Case ID_TT_ENDBOX
                 SendESCcode(10)
-            Case 1095
+            Case ID_TT_STARTBOX
                 SendESCcode(11)
-            Case 1099
+            Case ID_TT_NORMALSIZE
                 SendESCcode(12)
-            Case 1100
+            Case ID_TT_DOUBLEHEIGHT
                 SendESCcode(13)
-            Case 1144
+            Case ID_TT_DOUBLEWIDTH
                 SendESCcode(14)
-            Case 1145
+            Case ID_TT_DOUBLESIZE
                 SendESCcode(15)
-            Case 1084
+            Case ID_TT_MOSAICSBLACK
                 SendESCcode(16)
-            Case 1085
+            Case ID_TT_MOSAICSRED
                 SendESCcode(17)
-            Case 1086
+            Case ID_TT_MOSAICSGREEN
                 SendESCcode(18)
-            Case 1087
+            Case ID_TT_MOSAICSYELLOW
                 SendESCcode(19)
-            Case 1088
+            Case ID_TT_MOSAICSBLUE
                 SendESCcode(20)
-            Case 1090
+            Case ID_TT_MOSAICSMAGENTA
                 SendESCcode(21)
-            Case 1091
+            Case ID_TT_MOSAICSCYAN
                 SendESCcode(22)
-            Case 1092
+            Case ID_TT_MOSAICSWHITE
                 SendESCcode(23)
-            Case 1101
+            Case ID_TT_CONCEAL
                 SendESCcode(24)
-            Case 1102
+            Case ID_TT_CONTIGUOUSMOSAICGRAPHICS
                 SendESCcode(25)
-            Case 1103
+            Case ID_TT_SEPARATEDMOSAICGRAPHICS
                 SendESCcode(26)
-            Case 1104
+            Case ID_TT_BLACKBACKGROUND
                 SendESCcode(28)
-            Case 1105
+            Case ID_TT_NEWBACKGROUND
                 SendESCcode(29)
-            Case 1106
+            Case ID_TT_HOLDMOSAICS
                 SendESCcode(30)
-            Case 1107
+            Case ID_TT_RELEASEMOSAICS
                 SendESCcode(31)
-            Case 1047
+            Case ID_VIEW_CONTROLCODES
                 showControlCodes = Not showControlCodes
                 UpdateTeletext()
-            Case 1045
+            Case ID_VIEW_HIDDENTEXT
                 showHiddenInfo = Not showHiddenInfo
                 UpdateTeletext()
-            Case 1048
+            Case ID_VIEW_SCANLINES
                 showScanlines = Not showScanlines
                 PictureBox3.Visible = showScanlines
                 UpdateTeletext()
-            Case 1150
+            Case ID_FILE_DOWNLOAD
                 downloading = True
                 currentFrame = 0
                 downloadByteOffset = 0
@@ -1143,17 +1143,17 @@ Partial Public Class FormMain
         Dim pCommandBarControl As XtremeCommandBars.CommandBarControl
         pCommandBarControl = e.control
         Select Case pCommandBarControl.Id
-            Case 1047
+            Case ID_VIEW_CONTROLCODES
                 pCommandBarControl.Checked = showControlCodes
-            Case 1045
+            Case ID_VIEW_HIDDENTEXT
                 pCommandBarControl.Checked = showHiddenInfo
-            Case 1048
+            Case ID_VIEW_SCANLINES
                 pCommandBarControl.Checked = showScanlines
-            Case 1150
+            Case ID_FILE_DOWNLOAD
                 ' The download commands stay disabled while a download runs or while the
                 ' connection is not up.
                 pCommandBarControl.Enabled = Not downloading And connectionState = 2
-            Case 1149
+            Case ID_FILE_SEND
                 pCommandBarControl.Enabled = Not downloading And connectionState = 2
         End Select
     End Sub
