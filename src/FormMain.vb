@@ -262,8 +262,8 @@ Partial Public Class FormMain
 
             ' This centres the page in Panel1. Example: a panel 536 wide with an image 480 wide
             ' gives Left 28. PictureBox3, the scanline overlay, is kept the same size.
-            PictureBox1.Left = CInt(Fix(Panel1.Width / 2 - PictureBox1.Width / 2))
-            PictureBox1.Top = CInt(Fix(Panel1.Height / 2 - PictureBox1.Height / 2))
+            PictureBox1.Left = (Panel1.Width - PictureBox1.Width) \ 2
+            PictureBox1.Top = (Panel1.Height - PictureBox1.Height) \ 2
         End If
     End Sub
 
@@ -531,8 +531,6 @@ Partial Public Class FormMain
     End Sub
 
     Private Sub ImportEditTF(ByVal input As String)
-        Dim i As Integer
-        i = input.IndexOf("edit.tf/#")
         input = input.Substring(input.IndexOf("#") + 1)
         input = input.Replace(":", "&")
         ' Replacing ":" with "&" gives the query parser two entries without names. Get(0) returns
@@ -586,7 +584,6 @@ Partial Public Class FormMain
     Private Function EncodeEditTFFormat() As String
         Dim binArray(2000) As Integer
         Dim result As String = ""
-        Dim ch As Integer
 
         For loop2 = 0 To 24
             For loop1 = 0 To 39
@@ -596,7 +593,7 @@ Partial Public Class FormMain
                     ' gives p1 = 7 * 42 = 294, so word 49, bitNo 0, mask 32.
                     Dim p1 As Integer = loop3 + 7 * (40 * loop2 + loop1)
                     Dim bitNo = p1 Mod 6
-                    Dim wordNo As Integer = CInt(Fix((p1 - bitNo) / 6))
+                    Dim wordNo As Integer = (p1 - bitNo) \ 6
                     Dim sourceBitMask As Integer = (Asc(currentPP.row(loop2).Substring(loop1, 1)) And 1 << (6 - loop3))
                     If (sourceBitMask > 0) Then
                         sourceBitMask = 1
@@ -670,25 +667,24 @@ Partial Public Class FormMain
         ' give 7002 bits, which is 1000 cells or 25 rows, and the last two bits never complete a
         ' cell. 1120 symbols give 6720 bits, which is 960 cells or 24 rows.
         If hashstring.Length = 1120 Or hashstring.Length = 1167 Then
-            Dim i As Long = 0
+            Dim cellCode As Long = 0
             For loop1 As Integer = 0 To hashstring.Length - 1
-                Dim ch As String = hashstring.Substring(loop1, 1)
-                Dim i3 As Integer = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789-_".IndexOf(hashstring.Substring(loop1, 1))
+                Dim symbolValue As Integer = "ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz0123456789-_".IndexOf(hashstring.Substring(loop1, 1))
                 For loop3 As Integer = 0 To 5
-                    Dim k1 As Integer = (6 * (loop1) + loop3) Mod 7
-                    Dim k2 As Long = (i3 And 1 << (5 - loop3))
-                    If (k2 > 0) Then
-                        k2 = 1
+                    Dim bitInCell As Integer = (6 * (loop1) + loop3) Mod 7
+                    Dim bit As Long = (symbolValue And 1 << (5 - loop3))
+                    If (bit > 0) Then
+                        bit = 1
                     End If
-                    i = i Or (k2 << (6 - k1))
-                    If k1 = 6 Then
-                        ' p1 is the index of the cell just completed. Example: bit 6999 gives cell
-                        ' 999, which is column 39, row 24.
-                        Dim p1 As Double = ((6 * loop1 + loop3 - k1) / 7)
-                        Dim p2 As Integer = Fix(p1) Mod 40
-                        Dim p3 As Integer = (Fix(p1 - p2) / 40)
-                        Mid(currentPP.row(p3), (p2 + 1), 1) = Chr(i)
-                        i = 0
+                    cellCode = cellCode Or (bit << (6 - bitInCell))
+                    If bitInCell = 6 Then
+                        ' cellIndex is the index of the cell just completed. Example: bit 6999
+                        ' gives cell 999, which is column 39, row 24.
+                        Dim cellIndex As Double = ((6 * loop1 + loop3 - bitInCell) / 7)
+                        Dim cellColumn As Integer = Fix(cellIndex) Mod 40
+                        Dim cellRow As Integer = (Fix(cellIndex - cellColumn) / 40)
+                        Mid(currentPP.row(cellRow), (cellColumn + 1), 1) = Chr(cellCode)
+                        cellCode = 0
                     End If
                 Next loop3
             Next loop1
@@ -857,7 +853,7 @@ Partial Public Class FormMain
 
         ' The End at the close of this handler stops the process at once, so everything to be kept
         ' must be saved before it.
-        SaveSetting(APP_NAME, "Settings", "isMaximized", CBool(WindowState = FormWindowState.Maximized))
+        SaveSetting(APP_NAME, "Settings", "isMaximized", WindowState = FormWindowState.Maximized)
         SaveSetting(APP_NAME, "Settings", "windowPositionLeft", DesktopBounds.Left)
         SaveSetting(APP_NAME, "Settings", "windowPositionTop", DesktopBounds.Top)
         SaveSetting(APP_NAME, "Settings", "windowPositionWidth", DesktopBounds.Width)
@@ -888,8 +884,8 @@ Partial Public Class FormMain
         bmp = New Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height)
         Dim g As Graphics
         g = Graphics.FromImage(bmp)
-        Dim p3 As Pen
-        p3 = New Pen(Color.FromArgb(0, 0, 0, 0), 1)
+        Dim pTransparent As Pen
+        pTransparent = New Pen(Color.FromArgb(0, 0, 0, 0), 1)
         Dim pBlack As Pen
         pBlack = New Pen(Color.FromArgb(80, 0, 0, 0), 1)
         Dim loop1 As Integer
@@ -898,12 +894,12 @@ Partial Public Class FormMain
         ' so it still covers the page after resizing.
         For loop1 = 0 To bmp.Height Step 3
             g.DrawLine(pBlack, 0, loop1, My.Computer.Screen.Bounds.Size.Width, loop1)
-            g.DrawLine(p3, 0, loop1 + 1, My.Computer.Screen.Bounds.Size.Width, loop1 + 1)
+            g.DrawLine(pTransparent, 0, loop1 + 1, My.Computer.Screen.Bounds.Size.Width, loop1 + 1)
             g.DrawLine(pBlack, 0, loop1 + 2, My.Computer.Screen.Bounds.Size.Width, loop1 + 2)
         Next
         PictureBox3.Image = bmp
         g.Dispose()
-        p3.Dispose()
+        pTransparent.Dispose()
         pBlack.Dispose()
     End Sub
 
@@ -1253,13 +1249,13 @@ Partial Public Class FormMain
                                 Case "}"
                                     ' "|}" and "|E" write bytes 125 and 124, and "|L" writes 13. "|A",
                                     ' "|T", "|D" and "|I" write nothing.
-                                    binaryOutput(0) = Convert.ToByte(125)
+                                    binaryOutput(0) = 125
                                     objWriter.Write(binaryOutput, 0, 1)
                                 Case "E"
-                                    binaryOutput(0) = Convert.ToByte(124)
+                                    binaryOutput(0) = 124
                                     objWriter.Write(binaryOutput, 0, 1)
                                 Case "L"
-                                    binaryOutput(0) = Convert.ToByte(13)
+                                    binaryOutput(0) = 13
                                     objWriter.Write(binaryOutput, 0, 1)
                                 Case "F"
                                     downloading = False
