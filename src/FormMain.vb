@@ -590,10 +590,10 @@ Partial Public Class FormMain
                 For loop3 = 0 To 6
                     ' Bits are numbered across the whole page, seven per cell, most significant
                     ' first, and packed six per output symbol. Example: row 1, column 2, loop3 0
-                    ' gives p1 = 7 * 42 = 294, so word 49, bitNo 0, mask 32.
-                    Dim p1 As Integer = loop3 + 7 * (40 * loop2 + loop1)
-                    Dim bitNo = p1 Mod 6
-                    Dim wordNo As Integer = (p1 - bitNo) \ 6
+                    ' gives bitIndex = 7 * 42 = 294, so word 49, bitNo 0, mask 32.
+                    Dim bitIndex As Integer = loop3 + 7 * (40 * loop2 + loop1)
+                    Dim bitNo = bitIndex Mod 6
+                    Dim wordNo As Integer = (bitIndex - bitNo) \ 6
                     Dim sourceBitMask As Integer = (Asc(currentPP.row(loop2).Substring(loop1, 1)) And 1 << (6 - loop3))
                     If (sourceBitMask > 0) Then
                         sourceBitMask = 1
